@@ -45,7 +45,7 @@ Friend Class ContextMenuToggleBehavior
             'add handler for close event of its ContextMenu
             clickedButton.ContextMenu.AddHandler(ContextMenu.ClosedEvent, New RoutedEventHandler(AddressOf ToggleButtonMenuClosedHandler), True)
             'increment the number of opened menus for the object
-            Threading.Interlocked.Increment(MenusOpenCount)
+            System.Threading.Interlocked.Increment(MenusOpenCount)
             'set the placement target of the ToggleButtons menu 
             clickedButton.ContextMenu.PlacementTarget = clickedButton
             'set the placement (positioning) of the popup menu to Bottom
@@ -87,7 +87,7 @@ Friend Class ContextMenuToggleBehavior
             ' Each mouse-down adds a fresh Closed handler, so removing it on every close keeps one
             ' subscription per opening.
             closedMenu.RemoveHandler(ContextMenu.ClosedEvent, New RoutedEventHandler(AddressOf ToggleButtonMenuClosedHandler))
-            Threading.Interlocked.Decrement(MenusOpenCount)
+            System.Threading.Interlocked.Decrement(MenusOpenCount)
         End If
     End Sub
 

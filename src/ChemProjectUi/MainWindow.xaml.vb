@@ -10,7 +10,7 @@ Imports BririVel.ChemProject.DocumentStorage
 Imports BririVel.ChemProject.PriceLists
 Imports BririVel.ChemProject.SynthesisElements
 Imports AboutDialogs
-Imports App.Licensing
+Imports LicenseManager = App.Licensing.LicenseManager
 Imports ChemProject.RunsPerStepWindows
 Imports Dialogs.Density
 Imports Dialogs.WasteGroup
@@ -1054,7 +1054,7 @@ Class MainWindow
 
         ' Reset Data           
         Dim ReqStep As SynStep
-        ReqStep = gSyn.Branches(branchDelNum).Steps(0)
+        ReqStep = gSyn.Branches(branchDelNum).Steps(1)
 
         'Display only the first step in stepPanel
         Dim ReqOperation As Operation = ReqStep.Operations(1)
@@ -1364,7 +1364,7 @@ Class MainWindow
 
         ' Reset Data          
         'Display only the first operation of the next step in stepPanel
-        NextStep.Operations(0).IsSelected = True
+        NextStep.Operations(1).IsSelected = True
 
         'reset DataContexts
         matPanel.DataContext = NextStep.Operations(1)
@@ -1390,7 +1390,7 @@ Class MainWindow
 
         ' Reset Data          
         'Display only the first operation of the PREVIOUS step in stepPanel
-        PrevStep.Operations(0).IsSelected = True
+        PrevStep.Operations(1).IsSelected = True
 
         'reset DataContexts
         matPanel.DataContext = PrevStep.Operations(1)
@@ -1693,7 +1693,7 @@ Class MainWindow
     End Sub
 
     Private Sub ActivateLicense() Handles mnuActivate.Click
-        Dim activateView As New InfoDialog With {
+        Dim activateView As New ActivationDialogs.ActivationDialog With {
             .Owner = Me
         }
         activateView.ShowDialog()
@@ -1731,7 +1731,7 @@ Class MainWindow
         Dim wasteView As New WasteGroupDialog With {
             .Owner = Me
         }
-        wasteView.LoadMatByObj(mtl)
+        wasteView.SetPrimaryMaterial(mtl)
         ' reqOpId preselects the waste category shown in the dialog.
         wasteView.SetSelectedWasteCategory(reqOpId)
         wasteView.ShowDialog()

@@ -192,6 +192,7 @@ Friend Class LicenseManager
 
     Friend Shared Function GetActivationState() As Boolean?
 
+        If IsNothing(mDemoLic) Then mDemoLic = ValidateLicense()
         Return mDemoLic
 
     End Function
@@ -446,7 +447,7 @@ Friend Class LicenseManager
         Try
             Using logicalDisks = New System.Management.ManagementObjectSearcher("ASSOCIATORS OF {Win32_LogicalDisk.DeviceID='" & sPar & "'} WHERE ResultClass=Win32_DiskPartition")
 
-                For Each partition In logicalDisks.Get
+                For Each partition As Object In logicalDisks.Get
                     Using physicalDrives = New System.Management.ManagementObjectSearcher("ASSOCIATORS OF {Win32_DiskPartition.DeviceID='" & partition("DeviceID").ToString & "'} WHERE ResultClass=Win32_DiskDrive")
 
                         For Each sSerial In physicalDrives.Get
