@@ -1,8 +1,8 @@
 Namespace BririVel.ChemProject.SynthesisElements
 
 ''' <summary>
-''' Base of every synthesis element: it knows its parent, raises PropertyChanged and marks the
-''' owning synthesis as changed.
+''' Base of the synthesis elements and price entries: it knows its parent, raises PropertyChanged and marks the
+''' owning synthesis (if any) as changed.
 ''' </summary>
 Public MustInherit Class ElementBase
     Implements INotifyPropertyChanged

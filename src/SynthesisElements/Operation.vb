@@ -105,7 +105,7 @@ Public Class Operation
     ''' <summary>The sum of the materials' volumes in mL.</summary>
     Public ReadOnly Property EffectiveVolume As Single
         Get
-            Dim refMol = If(ParentStep?.StartingMaterial Is Nothing, 0, ParentStep.StartingMaterial.Moles(0))
+            Dim refMol = If(ParentStep Is Nothing, 0, ParentStep.ReferenceMoles)
             Return Materials.AsObservableCollection.Sum(Function(m) m.Volume(refMol))
         End Get
     End Property

@@ -4,19 +4,13 @@ Namespace BririVel.ChemProject.PriceLists
 
 ''' <summary>One material of a price list: price per kg and density in g/mL.</summary>
 Public Class PriceEntry
-    Implements INotifyPropertyChanged
+    Inherits ElementBase
 
-    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
     Private mName, mCASNo As String
     Private mDensity, mPrice As Single
 
     Public Sub New(name As String, casNo As String, density As Single, price As Single)
         mName = name : mCASNo = casNo : mDensity = density : mPrice = price
-    End Sub
-
-    Private Sub SetField(Of T)(ByRef field As T, value As T, name As String)
-        field = value
-        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(name))
     End Sub
 
     Public Property Name As String

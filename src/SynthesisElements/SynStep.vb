@@ -137,16 +137,20 @@ Public Class SynStep
         Return stp
     End Function
 
+    ''' <summary>The starting material's moles: what one equivalent stands for.</summary>
+    Friend ReadOnly Property ReferenceMoles As Single
+        Get
+            Return If(StartingMaterial Is Nothing, 0, StartingMaterial.Moles(0))
+        End Get
+    End Property
+
     Friend Sub SetStartingMaterial(mtl As Material)
         mStartingMaterial = mtl
     End Sub
 
-    ''' <summary>
-    ''' Sums the step's materials; a material whose mass or volume can't be found counts as 0.
-    ''' The starting material's moles are the reference of amounts given in equivalents.
-    ''' </summary>
+    ''' <summary>Sums the step's materials; a material whose mass or volume can't be found counts as 0.</summary>
     Friend Sub CalculateTotals()
-        Dim refMol = If(StartingMaterial Is Nothing, 0, StartingMaterial.Moles(0))
+        Dim refMol = ReferenceMoles
         Dim mass, vol, cost As Single
         For Each op In Operations.AsObservableCollection
             For Each mtl In op.Materials.AsObservableCollection

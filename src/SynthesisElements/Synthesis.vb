@@ -114,9 +114,13 @@ Public Class Synthesis
         RaiseEvent EquivOnlyStepCreated(True)
     End Sub
 
-    Friend Function AllMaterials() As IEnumerable(Of Material)
+    Private Function AllOperations() As IEnumerable(Of Operation)
         Return From br In Branches.AsObservableCollection, stp In br.Steps.AsObservableCollection,
-               op In stp.Operations.AsObservableCollection, mtl In op.Materials.AsObservableCollection Select mtl
+               op In stp.Operations.AsObservableCollection Select op
+    End Function
+
+    Friend Function AllMaterials() As IEnumerable(Of Material)
+        Return AllOperations().SelectMany(Function(op) op.Materials.AsObservableCollection)
     End Function
 
     ''' <summary>Writes synthesis.xml to the temp folder and zips the folder to path.</summary>
@@ -169,8 +173,7 @@ Public Class Synthesis
     End Function
 
     Public Function MissingOpTimes() As List(Of Operation)
-        Return (From br In Branches.AsObservableCollection, stp In br.Steps.AsObservableCollection,
-                op In stp.Operations.AsObservableCollection Where op.Duration <= 0 Select op).ToList
+        Return AllOperations().Where(Function(op) op.Duration <= 0).ToList
     End Function
 
     ''' <summary>Applies the densities entered for the listed materials.</summary>
