@@ -39,12 +39,15 @@ Public Class Branch
         BranchCollection.CopiedBranchXml = ToXml()
     End Sub
 
-    ''' <summary>Writes a new synthesis file whose main branch is this branch; this synthesis stays unchanged.</summary>
+    ''' <summary>
+    ''' Writes a new synthesis file whose main branch is this branch; this synthesis stays unchanged.
+    ''' Throws when the file can't be written.
+    ''' </summary>
     Public Sub NewSynthFromBranch(path As String)
         Dim syn As New Synthesis()
         syn.Branches.AddItem(FromXml(ToXml()))
         Try
-            syn.Save(path)
+            If Not syn.Save(path) Then Throw New IO.IOException("The synthesis could not be written to " & path & ".")
         Finally
             syn.RemoveInstanceTempFolder()
         End Try

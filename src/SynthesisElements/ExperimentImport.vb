@@ -43,10 +43,6 @@ Public NotInheritable Class ExperimentImport
     End Class
 
     Public Class MaterialInfo
-        Implements INotifyPropertyChanged
-        Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
-        Private mPrice As Single
-
         Public Property Name As String = ""
         Public Property CASNo As String = ""
         Public Property Amount As Single
@@ -54,16 +50,7 @@ Public NotInheritable Class ExperimentImport
         Public Property Molweight As Single
         Public Property Density As Single
         Public Property Role As String = ""
-
         Public Property Price As Single
-            Get
-                Return mPrice
-            End Get
-            Set(value As Single)
-                mPrice = value
-                RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(Price)))
-            End Set
-        End Property
     End Class
 
     Private Shared ReadOnly Units As String() = {"g", "mg", "kg", "mL", "L", "mol", "mmol", "eq"}
@@ -146,7 +133,7 @@ Public NotInheritable Class ExperimentImport
         Dim r = FindReactant(ops)
         Dim p = ops.SelectMany(Function(o) o.Materials).FirstOrDefault(Function(m) m.Role = "product")
         Dim stepName = If(p Is Nothing, "Imported step", p.Name)
-        Dim stp As SynStep
+        Dim stp As SynStep = Nothing
         Select Case mode
             Case AdditionType.NewSynthesis
                 syn = New Synthesis(compoundName, stepName, r.Name, r.Molweight, If(p?.Name, ""), If(p?.Molweight, 0), 100, 1)
@@ -157,8 +144,6 @@ Public NotInheritable Class ExperimentImport
                 Dim br = syn.Branches.AsObservableCollection.FirstOrDefault(Function(b) b.Name = compoundName)
                 If br Is Nothing Then Return Nothing
                 stp = br.Steps(1).InsertNewBefore(stepName, r.Name, r.Molweight, 100)
-            Case Else
-                Return ImportNextStep(syn, ops, mode, prices)
         End Select
         FillStep(stp, ops, If(skipPriceLookup, Nothing, prices))
         Return stp
@@ -170,7 +155,7 @@ Public NotInheritable Class ExperimentImport
         Dim br = If(syn.SelectedOperation?.ParentStep?.ParentBranch, syn.Branches(1))
         Dim p = ops.SelectMany(Function(o) o.Materials).FirstOrDefault(Function(m) m.Role = "product")
         Dim stp = br.Steps(br.Steps.Count).AppendNew(If(p Is Nothing, "Imported step", p.Name), If(p?.Name, ""), If(p?.Molweight, 0), 100)
-        FillStep(stp, ops, prices)
+        FillStep(stp, ops, prices, False)
         Return stp
     End Function
 
@@ -179,18 +164,26 @@ Public NotInheritable Class ExperimentImport
         Return If(all.FirstOrDefault(Function(m) m.Role = "reactant"), all.FirstOrDefault())
     End Function
 
-    ''' <summary>Replaces the new step's default operation with the imported ones.</summary>
-    Private Shared Sub FillStep(stp As SynStep, ops As ObservableCollection(Of UnitOpInfo), prices As PriceInterface)
+    ''' <summary>
+    ''' Replaces the new step's default operation with the imported ones. An appended step's reactant
+    ''' (priceReactant False) keeps only the export's price.
+    ''' </summary>
+    Private Shared Sub FillStep(stp As SynStep, ops As ObservableCollection(Of UnitOpInfo), prices As PriceInterface,
+                                Optional priceReactant As Boolean = True)
         Dim reactant = FindReactant(ops)
         Dim defaultOp = stp.Operations(1)
         For Each info In ops
             Dim op = stp.Operations.Add(info.UnitOpType, info.Duration, 0)
             For Each m In info.Materials.Where(Function(x) x.Role <> "product")
                 Dim mtl = op.Materials.Add(m.Name)
-                mtl.CASNo = m.CASNo : mtl.Amount = m.Amount : mtl.AmountUnit = m.AmountUnit
-                mtl.Molweight = m.Molweight : mtl.Density = m.Density : mtl.Price = m.Price
+                mtl.CASNo = m.CASNo
+                mtl.Amount = m.Amount
+                mtl.AmountUnit = m.AmountUnit
+                mtl.Molweight = m.Molweight
+                mtl.Density = m.Density
+                mtl.Price = m.Price
                 mtl.Source = "ELN import"
-                If m.Price <= 0 AndAlso prices IsNot Nothing Then
+                If m.Price <= 0 AndAlso prices IsNot Nothing AndAlso (priceReactant OrElse m IsNot reactant) Then
                     Dim found = prices.FindPrices(m.Name, m.CASNo)
                     If found.Count > 0 Then mtl.Price = found(0).Entry.Price
                 End If

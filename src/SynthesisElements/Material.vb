@@ -23,7 +23,10 @@ Public Class Material
     Public ReadOnly Property ID As Integer
 
     Friend Sub New(name As String)
-        mName = If(name, "") : mSource = "" : mCASNo = "" : mFormula = ""
+        mName = If(name, "")
+        mSource = ""
+        mCASNo = ""
+        mFormula = ""
     End Sub
 
     Friend Sub AssignId()

@@ -10,7 +10,10 @@ Public Class PriceEntry
     Private mDensity, mPrice As Single
 
     Public Sub New(name As String, casNo As String, density As Single, price As Single)
-        mName = name : mCASNo = casNo : mDensity = density : mPrice = price
+        mName = name
+        mCASNo = casNo
+        mDensity = density
+        mPrice = price
     End Sub
 
     Public Property Name As String
@@ -66,6 +69,8 @@ Public Class PriceList
     Public ReadOnly Property FilePath As String = ""
     Public ReadOnly Property Role As PriceDBRole
     Public ReadOnly Property HasChanges As Boolean
+    ''' <summary>The manager that holds this list; its LastSavePath is where a list without a file is saved.</summary>
+    Friend Manager As PriceInterface
 
     Public Sub New()
         AddHandler Entries.CollectionChanged, AddressOf EntriesChanged
@@ -89,15 +94,34 @@ Public Class PriceList
         Next
     End Sub
 
-    ''' <summary>Writes the list to its file; a list without a file is not written.</summary>
+    ''' <summary>Writes the list to its file; a list without a file asks for one first, and is not written on cancel.</summary>
     Public Sub Save()
-        If FilePath = "" Then Return
+        If FilePath = "" AndAlso Not AskFilePath() Then Return
         Dim doc As New XElement("PriceList", From e In Entries Select New XElement("Entry",
             New XAttribute("name", e.Name), New XAttribute("cas", e.CASNo),
             New XAttribute("density", e.Density), New XAttribute("price", e.Price)))
         doc.Save(FilePath)
         _HasChanges = False
     End Sub
+
+    ''' <summary>
+    ''' The save dialog, opening in the manager's LastSavePath; the chosen file becomes FilePath and its
+    ''' folder LastSavePath. Kept apart so that the library loads without WPF until a list without a file is saved.
+    ''' </summary>
+    Private Function AskFilePath() As Boolean
+        With New Microsoft.Win32.SaveFileDialog
+            .Title = "Save Price List ..."
+            .FileName = ""
+            .Filter = "Price Lists (*.prc)|*.prc"
+            .FilterIndex = 1
+            .InitialDirectory = Manager?.LastSavePath
+            .RestoreDirectory = False
+            If .ShowDialog <> True Then Return False
+            _FilePath = .FileName
+            If Manager IsNot Nothing Then Manager.LastSavePath = IO.Path.GetDirectoryName(.FileName)
+        End With
+        Return True
+    End Function
 
     ''' <summary>The entry with this CAS number, or else with this name (case-insensitive).</summary>
     Public Function FindEntry(name As String, casNo As String) As PriceEntry
@@ -113,7 +137,9 @@ Public Class SyncPriceEntry
     Public Property IsSelected As Boolean = True
 
     Friend Sub New(mtl As Material, listPrice As Single, listName As String)
-        Material = mtl : Me.ListPrice = listPrice : Me.ListName = listName
+        Material = mtl
+        Me.ListPrice = listPrice
+        Me.ListName = listName
     End Sub
 
     Public ReadOnly Property MaterialName As String
@@ -132,11 +158,43 @@ End Class
 ''' <summary>The three price lists and the project whose prices they serve.</summary>
 Public Class PriceInterface
 
+    Private mPrimaryPrices, mSecondaryPrices, mDraftPrices As PriceList
+
     Public Property PrimaryPrices As PriceList
+        Get
+            Return mPrimaryPrices
+        End Get
+        Set(value As PriceList)
+            mPrimaryPrices = Held(value)
+        End Set
+    End Property
+
     Public Property SecondaryPrices As PriceList
+        Get
+            Return mSecondaryPrices
+        End Get
+        Set(value As PriceList)
+            mSecondaryPrices = Held(value)
+        End Set
+    End Property
+
     Public Property DraftPrices As PriceList
+        Get
+            Return mDraftPrices
+        End Get
+        Set(value As PriceList)
+            mDraftPrices = Held(value)
+        End Set
+    End Property
+
     Public Property CurrentProject As Synthesis
     Public Property LastSavePath As String
+
+    ''' <summary>Makes this the manager of the list.</summary>
+    Private Function Held(list As PriceList) As PriceList
+        If list IsNot Nothing Then list.Manager = Me
+        Return list
+    End Function
 
     ''' <summary>Asks which list a material goes to; selList stays Nothing on cancel.</summary>
     Public Event RequestPriceListSel(sender As Object, ByRef selList As PriceList)

@@ -160,8 +160,12 @@ Public Class SynStep
                 cost += m / 1000 * mtl.Price
             Next
         Next
-        _TotalMass = mass : _TotalVolume = vol : _TotalCost = cost
-        Notify(NameOf(TotalMass)) : Notify(NameOf(TotalVolume)) : Notify(NameOf(TotalCost))
+        _TotalMass = mass
+        _TotalVolume = vol
+        _TotalCost = cost
+        Notify(NameOf(TotalMass))
+        Notify(NameOf(TotalVolume))
+        Notify(NameOf(TotalCost))
     End Sub
 
     Friend Function ToXml() As XElement

@@ -164,6 +164,8 @@ Public Class Synthesis
             Return Not Process.GetProcessById(pid).HasExited
         Catch ex As ArgumentException
             Return False
+        Catch ex As Win32Exception
+            Return True                 ' another user's or the system's process: access denied
         End Try
     End Function
 

@@ -9,6 +9,7 @@ Namespace BririVel.ChemProject.CustomControls
         Private ReadOnly mInfo As New TextBlock With {.Margin = New Thickness(4), .TextWrapping = TextWrapping.Wrap}
         Private ReadOnly mButtons As WrapPanel
         Private mStep As SynStep
+        Private ReadOnly mWatched As New List(Of INotifyPropertyChanged)
 
         ''' <summary>The drawing editor options used for the step dialogs.</summary>
         Public Property CbDrawProperties As BririVel.BririVelDraw.EditorOptions
@@ -51,6 +52,7 @@ Namespace BririVel.ChemProject.CustomControls
 
         ''' <summary>Shows the step's reaction, yield and operations again.</summary>
         Public Sub UpdateOperationSequence()
+            Watch()
             If mStep Is Nothing Then
                 mInfo.Text = ""
                 Return
@@ -61,10 +63,23 @@ Namespace BririVel.ChemProject.CustomControls
                                        String.Join(" → ", mStep.Operations.AsObservableCollection.Select(Function(o) o.Name)))
         End Sub
 
+        ''' <summary>Follows the step, its reactant, product and operations, so the text shows their current values.</summary>
+        Private Sub Watch()
+            For Each item In mWatched
+                RemoveHandler item.PropertyChanged, AddressOf StepPropertyChanged
+            Next
+            mWatched.Clear()
+            If mStep IsNot Nothing Then
+                mWatched.AddRange(New INotifyPropertyChanged() {mStep, mStep.StartingMaterial, mStep.Product}.Where(Function(x) x IsNot Nothing))
+                mWatched.AddRange(mStep.Operations.AsObservableCollection)
+            End If
+            For Each item In mWatched
+                AddHandler item.PropertyChanged, AddressOf StepPropertyChanged
+            Next
+        End Sub
+
         Private Sub StepChanged(sender As Object, e As DependencyPropertyChangedEventArgs)
-            If mStep IsNot Nothing Then RemoveHandler mStep.PropertyChanged, AddressOf StepPropertyChanged
             mStep = TryCast(DataContext, SynStep)
-            If mStep IsNot Nothing Then AddHandler mStep.PropertyChanged, AddressOf StepPropertyChanged
             UpdateOperationSequence()
         End Sub
 

@@ -7,7 +7,6 @@ Namespace System.Windows.Interactivity
     Public MustInherit Class Behavior
         Inherits DependencyObject
         Friend MustOverride Sub Attach(obj As DependencyObject)
-        Friend MustOverride Sub Detach()
     End Class
 
     ''' <summary>A behaviour attached to one element of type T.</summary>
@@ -26,7 +25,7 @@ Namespace System.Windows.Interactivity
         Protected Overridable Sub OnAttached()
         End Sub
 
-        ''' <summary>Runs before AssociatedObject is cleared.</summary>
+        ''' <summary>Runs when the behaviour is removed; nothing removes one here.</summary>
         Protected Overridable Sub OnDetaching()
         End Sub
 
@@ -34,14 +33,9 @@ Namespace System.Windows.Interactivity
             mObj = DirectCast(obj, T)
             OnAttached()
         End Sub
-
-        Friend Overrides Sub Detach()
-            OnDetaching()
-            mObj = Nothing
-        End Sub
     End Class
 
-    ''' <summary>The behaviours of one element; each is attached when added and detached when removed.</summary>
+    ''' <summary>The behaviours of one element; each is attached when added.</summary>
     Public Class BehaviorCollection
         Inherits Collection(Of Behavior)
 
@@ -54,18 +48,6 @@ Namespace System.Windows.Interactivity
         Protected Overrides Sub InsertItem(index As Integer, item As Behavior)
             MyBase.InsertItem(index, item)
             item.Attach(mOwner)
-        End Sub
-
-        Protected Overrides Sub RemoveItem(index As Integer)
-            Me(index).Detach()
-            MyBase.RemoveItem(index)
-        End Sub
-
-        Protected Overrides Sub ClearItems()
-            For Each b In Me
-                b.Detach()
-            Next
-            MyBase.ClearItems()
         End Sub
     End Class
 

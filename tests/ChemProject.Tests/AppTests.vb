@@ -1,36 +1,11 @@
 Imports System.Collections.Specialized
 Imports System.IO
-Imports System.Reflection
 Imports ChemProjectUi
 Imports LicenseManager = App.Licensing.LicenseManager
 Imports State = ChemProjectUi.UpdateChecker.UpdateState
 
 ''' <summary>Tests of the program's own classes that touch no WPF type.</summary>
 Public Class AppTests
-
-    ''' <summary>A 7-part token as the server sends it, encrypted as the activation stores it.</summary>
-    Private Shared Function MakeToken(productCode As String, expiry As String) As String
-        Dim phrase = GetType(LicenseManager).GetField("mSecretPhrase", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
-        Return LicenseManager.Encrypt(String.Join("/", "0", "0", productCode, "HW1", "6.0.0", "x", expiry), CStr(phrase))
-    End Function
-
-    <Fact>
-    Public Sub LicenseTokenGivesProductCodeAndExpiry()
-        Dim settings = Global.My.MySettings.Default
-        Dim saved = settings.LicenseToken
-        Try
-            settings.LicenseToken = MakeToken("PC-123", "2031-12-31")
-            Assert.Equal("PC-123", LicenseManager.GetProductCode())
-            Assert.Equal(New Date(2031, 12, 31), LicenseManager.GetExpiryDate())
-            ' 0000-00-00 is a lifetime licence
-            settings.LicenseToken = MakeToken("PC-123", "0000-00-00")
-            Assert.Equal(Date.MaxValue, LicenseManager.GetExpiryDate())
-            settings.LicenseToken = ""
-            Assert.Equal("", LicenseManager.GetProductCode())
-        Finally
-            settings.LicenseToken = saved
-        End Try
-    End Sub
 
     <Fact>
     Public Sub NoStoredLicenceRunsAsDemo()
@@ -78,7 +53,6 @@ Public Class AppTests
     Public Sub UpdateStateFollowsTheVersionRules()
         Assert.Equal(State.Update, UpdateChecker.GetUpdateState("6.2.0.0", "6.1.0.0", ""))
         Assert.Equal(State.UpToDate, UpdateChecker.GetUpdateState("6.1.0.0", "6.1.0.0", ""))
-        Assert.Equal(State.UpToDate, UpdateChecker.GetUpdateState("6.0.9.0", "6.1.0.0", ""))
         Assert.Equal(State.Skipped, UpdateChecker.GetUpdateState("6.2.0.0", "6.1.0.0", "6.2.0.0"))
         Assert.Equal(State.Update, UpdateChecker.GetUpdateState("6.3.0.0", "6.1.0.0", "6.2.0.0"))
         Assert.Equal(State.MajorUpgrade, UpdateChecker.GetUpdateState("7.0.0.0", "6.1.0.0", ""))

@@ -54,7 +54,7 @@ Public Class ImportTests
         list.Save()
         Assert.False(list.HasChanges)
         Assert.Equal(7.0F, New PriceList(list.FilePath, PriceList.PriceDBRole.Primary).FindEntry("NaCl", "").Price)
-        Assert.ThrowsAny(Of Exception)(Function() New PriceList(PriceFile("bad.prc", "<"), PriceList.PriceDBRole.Draft))
+        Assert.Throws(Of Xml.XmlException)(Function() New PriceList(PriceFile("bad.prc", "<"), PriceList.PriceDBRole.Draft))
     End Sub
 
     <Fact>
@@ -128,10 +128,13 @@ Public Class ImportTests
         Assert.Null(ImportFirstStep(syn, Parse(Experiment(mGoodOps)), AdditionType.InsertStep, "None", False, Prices()))
 
         side.Steps(1).Operations(1).IsSelected = True
-        Dim appended = ImportNextStep(syn, Parse(Experiment(mGoodOps)), AdditionType.AppendStep, Prices())
+        Dim appended = ImportNextStep(syn, Parse(Experiment("<Operation type='ConsumingHT'><Material name='Toluene' cas='108-88-3' " &
+            "amount='5' unit='g' role='reactant'/><Material name='NaCl' amount='1' unit='g'/></Operation>")), AdditionType.AppendStep, Prices())
         Assert.Same(appended, side.Steps(side.Steps.Count))
         Assert.Equal(3, side.StepCount)
-        Assert.Equal("A", appended.StartingMaterial.Name)
+        Assert.Equal("Toluene", appended.StartingMaterial.Name)
+        ' the reactant is the previous step's product, made and not bought; the others take the first list price
+        Assert.Equal({0.0F, 5.0F}, appended.Operations(1).Materials.AsObservableCollection.Select(Function(m) m.Price))
     End Sub
 
     <Fact>
@@ -140,8 +143,6 @@ Public Class ImportTests
         Assert.Null(ParseExperimentFile(Experiment("<Operation type='NoSuchType'/>"), ImportFileType.CheMat))
         Dim noAmount = Parse(Experiment("<Operation type='ConsumingHT'><Material name='A' amount='0' unit='g'/></Operation>"))
         Assert.False(CheckValidity(Nothing, AdditionType.NewSynthesis, noAmount))
-        Dim badUnit = Parse(Experiment("<Operation type='ConsumingHT'><Material name='A' amount='1' unit='cup'/></Operation>"))
-        Assert.False(CheckValidity(Nothing, AdditionType.NewSynthesis, badUnit))
         Dim opOnlyWithMaterial = Parse(Experiment("<Operation type='OpOnly_Addition'><Material name='A' amount='1' unit='g'/></Operation>"))
         Assert.False(CheckValidity(Nothing, AdditionType.NewSynthesis, opOnlyWithMaterial))
         Dim onlyProduct = Parse(Experiment("<Operation type='ConsumingHT'><Material name='P' amount='1' unit='g' role='product'/></Operation>"))

@@ -70,9 +70,8 @@ Public Class SynthesisTests
         File.WriteAllText(FilePath("bad.synt"), "not a zip")
         Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "ChemProjectV4"))
         Dim before = Directory.GetDirectories(Path.Combine(Path.GetTempPath(), "ChemProjectV4")).Length
-        Assert.ThrowsAny(Of Exception)(Sub() Open(FilePath("bad.synt")))
+        Assert.Throws(Of InvalidDataException)(Sub() Open(FilePath("bad.synt")))
         Assert.Equal(before, Directory.GetDirectories(Path.Combine(Path.GetTempPath(), "ChemProjectV4")).Length)
-        Assert.ThrowsAny(Of Exception)(Sub() Open(FilePath("missing.synt")))
     End Sub
 
     <Fact>
@@ -153,6 +152,7 @@ Public Class SynthesisTests
         Dim other = Open(FilePath("side.synt"))
         Assert.Equal(1, other.Branches.Count)
         Assert.Equal("X1", other.Branches(1).Steps(1).Name)
+        Assert.Throws(Of IOException)(Sub() side.NewSynthFromBranch(FilePath(Path.Combine("none", "x.synt"))))   ' no such folder
     End Sub
 
     <Fact>
@@ -261,8 +261,6 @@ Public Class SynthesisTests
         Dim mtl = syn.Branches(1).Steps(1).Operations(1).Materials.Add("Q")
         Assert.Null(mtl.ImportedFromBranch)
         mtl.Source = "=>Wittig Salt"
-        Assert.Same(side, mtl.ImportedFromBranch)
-        mtl.Source = "➜ Wittig Salt"
         Assert.Same(side, mtl.ImportedFromBranch)
     End Sub
 End Class

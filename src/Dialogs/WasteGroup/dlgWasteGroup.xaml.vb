@@ -133,15 +133,15 @@ Partial Friend Class WasteGroupDialog
     Private Sub cboDisposalType_SelectionChanged() Handles cboDisposalType.SelectionChanged
         'Get selected disposal type index and apply to all group materials
         If Not IsNothing(Me.DataContext) Then
-            ' Index 0-2 becomes category 1-3. For example, Hazardous at index 1 becomes category
-            ' 2.
-            If Me.cboDisposalType.SelectedIndex < 4 Then 'Check to see if unspecified (4) has been selected
+            ' Index 0-2 becomes category 1-3 and Unspecified at index 3 category 0, as the items'
+            ' Tags say. For example, Hazardous at index 1 becomes category 2.
+            If Me.cboDisposalType.SelectedIndex < 4 Then
                 For Each mat As Material In GetGroupMaterials()
-                    mat.WasteCategory = Me.cboDisposalType.SelectedIndex + 1
-                    mat.UpdateDownstreamDisposalDefs(Me.cboDisposalType.SelectedIndex + 1, mat.WasteParentID)
+                    mat.WasteCategory = (Me.cboDisposalType.SelectedIndex + 1) Mod 4
+                    mat.UpdateDownstreamDisposalDefs((Me.cboDisposalType.SelectedIndex + 1) Mod 4, mat.WasteParentID)
                 Next
                 ' Remembered so materials checked later join with this category.
-                Me.SetSelectedWasteCategory(Me.cboDisposalType.SelectedIndex + 1)
+                Me.SetSelectedWasteCategory((Me.cboDisposalType.SelectedIndex + 1) Mod 4)
             End If
         End If
     End Sub
