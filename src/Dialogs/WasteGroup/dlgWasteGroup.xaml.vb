@@ -135,13 +135,14 @@ Partial Friend Class WasteGroupDialog
         If Not IsNothing(Me.DataContext) Then
             ' Index 0-2 becomes category 1-3 and Unspecified at index 3 category 0, as the items'
             ' Tags say. For example, Hazardous at index 1 becomes category 2.
+            Dim category As Integer = (Me.cboDisposalType.SelectedIndex + 1) Mod 4
             If Me.cboDisposalType.SelectedIndex < 4 Then
                 For Each mat As Material In GetGroupMaterials()
-                    mat.WasteCategory = (Me.cboDisposalType.SelectedIndex + 1) Mod 4
-                    mat.UpdateDownstreamDisposalDefs((Me.cboDisposalType.SelectedIndex + 1) Mod 4, mat.WasteParentID)
+                    mat.WasteCategory = category
+                    mat.UpdateDownstreamDisposalDefs(category, mat.WasteParentID)
                 Next
                 ' Remembered so materials checked later join with this category.
-                Me.SetSelectedWasteCategory((Me.cboDisposalType.SelectedIndex + 1) Mod 4)
+                Me.SetSelectedWasteCategory(category)
             End If
         End If
     End Sub
