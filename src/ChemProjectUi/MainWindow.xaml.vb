@@ -417,11 +417,11 @@ Class MainWindow
                 Case MsgBoxResult.No
                     Return True
                 Case MsgBoxResult.Yes
-                    ' Saving is attempted only when the materials panel has no errors. Otherwise
-                    ' False keeps the current synthesis open.
+                    ' Saving is attempted only when the materials panel has no errors. False, also
+                    ' for a cancelled or failed save, keeps the current synthesis open.
                     If OKtoContinue() = True Then
                         SaveSyn_Click()
-                        Return True
+                        Return Not gSyn.HasChanges
                     Else
                         Return False
                     End If
@@ -525,9 +525,9 @@ Class MainWindow
         If ReqFilePath = "OpenFile" Then
             OpenSyn_Click()
         Else
-            ' False covers every failing path of LoadNewSynMain, including a cancelled save prompt
-            ' and an unreadable file. Each of these removes the entry.
-            If LoadNewSynMain(ReqFilePath) = False Then
+            ' Only a file that is no longer there is removed; a cancelled save prompt or an
+            ' unreadable file keeps its entry.
+            If LoadNewSynMain(ReqFilePath) = False AndAlso IO.File.Exists(ReqFilePath) = False Then
                 MsgBox("Could not find the requested file at its original " & vbNewLine &
                         "location anymore!" & vbNewLine & vbNewLine &
                         "It will be removed from the recent files list.",
@@ -652,16 +652,17 @@ Class MainWindow
         If OpenSynDial.ShowDialog = True Then
             Dim FileToOpen As String = OpenSynDial.FileName
 
-            LoadNewSynMain(FileToOpen)
+            LoadNewSynMain(FileToOpen, False)
         End If
 
     End Sub
 
-    Private Function LoadNewSynMain(FilePath As String) As Boolean
-        ' Checks run in order: valid edits, the save prompt, file existence, path validity, demo
-        ' restriction, then parsing. Each early return leaves the current synthesis in place.
+    Private Function LoadNewSynMain(FilePath As String, Optional promptSave As Boolean = True) As Boolean
+        ' Checks run in order: valid edits, the save prompt (unless the caller has asked it), file
+        ' existence, path validity, demo restriction, then parsing. Each early return leaves the
+        ' current synthesis in place.
         If Not OKtoContinue() Then Return False
-        If Not PromptSaveChanges() Then Return False
+        If promptSave AndAlso Not PromptSaveChanges() Then Return False
         Dim fInfo As IO.FileInfo
         If IO.File.Exists(FilePath) = False Then Return False
         Try

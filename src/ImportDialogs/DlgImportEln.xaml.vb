@@ -85,18 +85,21 @@ Namespace ImportDialogs
             ElseIf TypeOf aData Is IList(Of MaterialInfo) Then
                 'iterating through collection of MaterialInfo objects, there is more than one selected object.
                 Dim aIdx As Integer = 0
+                ' Each item goes in after the one dropped before it, so the items keep their order.
+                Dim aInsertIdx As Integer = s.InsertIndex
                 Dim aSourceCollection As ObservableCollection(Of MaterialInfo) = s.DragInfo.SourceCollection
                 For Each aItem As MaterialInfo In CType(aData, List(Of MaterialInfo))
                     If s.InsertIndex > s.DragInfo.SourceIndex Then
                         'move down: inserst first since drop index is of the previous item
-                        aCollection.Insert(s.InsertIndex, aItem)
+                        aCollection.Insert(aInsertIdx, aItem)
                         ' aIdx pairs each dropped item with its entry in DragInfo.Data.
                         aSourceCollection.Remove(s.DragInfo.Data(aIdx))
                     Else
                         'move up, or same collection but inserted at the same spot
                         aSourceCollection.Remove(s.DragInfo.Data(aIdx))
-                        aCollection.Insert(s.InsertIndex, aItem)
+                        aCollection.Insert(aInsertIdx, aItem)
                     End If
+                    aInsertIdx = aCollection.IndexOf(aItem) + 1
 
                     aIdx += 1
                 Next

@@ -362,7 +362,9 @@ Partial Friend Class NewStepDialog
 
     Private Sub clearreaction() Handles lnkClear.MouseUp
         Me.SetReactionXml("")
-        Me.txtMWProd.IsEnabled = True
+        ' Each molecular weight stays locked where its name was locked on load.
+        Me.txtMWReact.IsEnabled = Me.txtReactName.IsEnabled
+        Me.txtMWProd.IsEnabled = Me.txtProdName.IsEnabled
     End Sub
 
 #End Region

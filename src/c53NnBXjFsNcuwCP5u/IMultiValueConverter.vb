@@ -27,7 +27,7 @@ Class RunsPerStepConverter : Implements IMultiValueConverter
 
         If Not IsNothing(locOp) AndAlso locVolume > 0 Then
             ' For example, effective volume 250 and limit 100 gives 3.
-            locRunsPerStep = Math.Truncate(locOp.EffectiveVolume / locVolume) + 1
+            locRunsPerStep = Math.Max(1, Math.Ceiling(locOp.EffectiveVolume / locVolume))
             Return locRunsPerStep.ToString
         Else
             Return Nothing
@@ -63,10 +63,10 @@ Class UsagePercentConverter : Implements IMultiValueConverter
         locOp = values(1)
 
         If Not IsNothing(locOp) AndAlso locVolumeLimit > 0 Then
-            locRunsPerStep = Math.Truncate(locOp.EffectiveVolume / locVolumeLimit) + 1
+            locRunsPerStep = Math.Max(1, Math.Ceiling(locOp.EffectiveVolume / locVolumeLimit))
             locVolumePerStep = locOp.EffectiveVolume / locRunsPerStep
             ' For example, 250 over 3 runs is 83.3 per run, shown as "83". The result stays at or
-            ' below 100 because the run count always exceeds volume/limit.
+            ' below 100 because the run count is never less than volume/limit.
             Return Format(100 * locVolumePerStep / locVolumeLimit, "0")
 
         Else

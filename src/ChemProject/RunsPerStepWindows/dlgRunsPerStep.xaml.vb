@@ -118,9 +118,9 @@ Class RunsPerStepDialog
                 Dim locOp As Operation = locStep.VolumeLimitingOp
                 ' Steps without a limiting operation or with a zero limit are left untouched.
                 If Not IsNothing(locOp) AndAlso locOp.UpperVolumeLimit > 0 Then
-                    ' Always one more run than the whole quotient. For example, 250/100 gives 3,
-                    ' and 200/100 also gives 3.
-                    Dim locRunsPerStep As Double = Math.Truncate(locOp.EffectiveVolume / locOp.UpperVolumeLimit) + 1
+                    ' The fewest runs that keep each within the limit, at least one. For example,
+                    ' 250/100 gives 3, and 200/100 gives 2.
+                    Dim locRunsPerStep As Double = Math.Max(1, Math.Ceiling(locOp.EffectiveVolume / locOp.UpperVolumeLimit))
                     If rdoAssignSingle.IsChecked Then
                         locOp.RunsPerStep = locRunsPerStep
                         For Each op In locStep.Operations.AsObservableCollection

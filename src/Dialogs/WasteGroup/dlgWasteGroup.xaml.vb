@@ -126,6 +126,8 @@ Partial Friend Class WasteGroupDialog
         sel.WasteCategory = 0
         sel.WasteParentID = -1
         sel.IsPrimaryWaste = False
+        'Reset the transferred volumes made from it as well
+        sel.UpdateDownstreamDisposalDefs(sel.WasteCategory, sel.WasteParentID)
     End Sub
 #End Region
 

@@ -15,7 +15,7 @@ Friend Class WasteSelectionConverter
                 Return True
             End If
         Else
-            Return 1
+            Return True
         End If
     End Function
 
