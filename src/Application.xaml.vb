@@ -1,7 +1,7 @@
 Imports System.Windows
 Imports System.Windows.Threading
 
-Namespace DpZOkFalMqZHeN3cVo
+Namespace ChemProject
 ''' <summary>
 ''' The application. It starts MainWindow (StartupUri) and shows any unhandled error of the UI
 ''' thread in the error dialog instead of ending the program.

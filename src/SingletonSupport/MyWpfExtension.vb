@@ -47,9 +47,9 @@ Namespace AppHostSupport
         ''' Throws InvalidCastException if Application.Current is a different Application type.
         ''' Nothing passes through when there is no current application.
         ''' </summary>
-        Friend ReadOnly Property GetApp() As Global.DpZOkFalMqZHeN3cVo.App2
+        Friend ReadOnly Property GetApp() As Global.ChemProject.App2
             Get
-                Return CType(Global.System.Windows.Application.Current, Global.DpZOkFalMqZHeN3cVo.App2)
+                Return CType(Global.System.Windows.Application.Current, Global.ChemProject.App2)
             End Get
         End Property
 

@@ -3,7 +3,7 @@ Imports System.Windows
 Imports System.Windows.Data
 Imports BririVel.ChemProject
 
-Namespace c53NnBXjFsNcuwCP5u
+Namespace ChemProject.RunsConverters
 ''' <summary>
 ''' The limit is bound on its own as well as through the operation so the result refreshes when the
 ''' limit changes. The formula must stay equal to the one used on OK.
