@@ -61,42 +61,42 @@ Namespace ImportDialogs
 
 #Region "Drag & Drop Events"
         'Allow drop of MaterialInfo object into one of the materials list windows
-        Private Sub ItemDropped(o As Object, s As DropInfo)
-            Dim aData As Object = s.Data
-            Dim aCollection As ObservableCollection(Of MaterialInfo) = s.TargetCollection
+        Private Sub ItemDropped(sender As Object, dropInfo As DropInfo)
+            Dim aData As Object = dropInfo.Data
+            Dim aCollection As ObservableCollection(Of MaterialInfo) = dropInfo.TargetCollection
 
             If TypeOf aData Is MaterialInfo Then
                 'a single MaterialInfo object is being dragged
-                Dim aSourceCollection As ObservableCollection(Of MaterialInfo) = s.DragInfo.SourceCollection
+                Dim aSourceCollection As ObservableCollection(Of MaterialInfo) = dropInfo.DragInfo.SourceCollection
                 ' Remove drops the first matching reference, which sets the order. Moving down,
                 ' [A,B,C] with A to 2: insert gives [A,B,A,C], remove gives [B,A,C]. Moving up,
                 ' inserting first would put the copy ahead of the original, and Remove would take
                 ' the copy.
-                If s.InsertIndex > s.DragInfo.SourceIndex Then
+                If dropInfo.InsertIndex > dropInfo.DragInfo.SourceIndex Then
                     'move down: inserst first since drop index is of the previous item
-                    aCollection.Insert(s.InsertIndex, aData)
-                    aSourceCollection.Remove(s.DragInfo.Data)
+                    aCollection.Insert(dropInfo.InsertIndex, aData)
+                    aSourceCollection.Remove(dropInfo.DragInfo.Data)
                 Else
                     'move up, or same collection but inserted at the same spot
-                    aSourceCollection.Remove(s.DragInfo.Data)
-                    aCollection.Insert(s.InsertIndex, aData)
+                    aSourceCollection.Remove(dropInfo.DragInfo.Data)
+                    aCollection.Insert(dropInfo.InsertIndex, aData)
                 End If
 
             ElseIf TypeOf aData Is IList(Of MaterialInfo) Then
                 'iterating through collection of MaterialInfo objects, there is more than one selected object.
                 Dim aIdx As Integer = 0
                 ' Each item goes in after the one dropped before it, so the items keep their order.
-                Dim aInsertIdx As Integer = s.InsertIndex
-                Dim aSourceCollection As ObservableCollection(Of MaterialInfo) = s.DragInfo.SourceCollection
+                Dim aInsertIdx As Integer = dropInfo.InsertIndex
+                Dim aSourceCollection As ObservableCollection(Of MaterialInfo) = dropInfo.DragInfo.SourceCollection
                 For Each aItem As MaterialInfo In CType(aData, List(Of MaterialInfo))
-                    If s.InsertIndex > s.DragInfo.SourceIndex Then
+                    If dropInfo.InsertIndex > dropInfo.DragInfo.SourceIndex Then
                         'move down: inserst first since drop index is of the previous item
                         aCollection.Insert(aInsertIdx, aItem)
                         ' aIdx pairs each dropped item with its entry in DragInfo.Data.
-                        aSourceCollection.Remove(s.DragInfo.Data(aIdx))
+                        aSourceCollection.Remove(dropInfo.DragInfo.Data(aIdx))
                     Else
                         'move up, or same collection but inserted at the same spot
-                        aSourceCollection.Remove(s.DragInfo.Data(aIdx))
+                        aSourceCollection.Remove(dropInfo.DragInfo.Data(aIdx))
                         aCollection.Insert(aInsertIdx, aItem)
                     End If
                     aInsertIdx = aCollection.IndexOf(aItem) + 1

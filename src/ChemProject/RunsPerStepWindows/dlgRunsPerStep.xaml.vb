@@ -23,10 +23,10 @@ Class RunsPerStepDialog
     ''' the step's current operations, and the event is marked handled so the grid does not also act
     ''' on the click.
     ''' </summary>
-    Private Sub ItemsSource_PreviewMouseDown(ByVal o As Object, ByVal s As Windows.RoutedEventArgs) Handles tblRuns.PreviewMouseDown
-        If Not s.OriginalSource.tag = "opCol" Then Exit Sub
+    Private Sub tblRuns_PreviewMouseDown(ByVal sender As Object, ByVal e As Windows.RoutedEventArgs) Handles tblRuns.PreviewMouseDown
+        If Not e.OriginalSource.tag = "opCol" Then Exit Sub
 
-        Dim locCell As TextBlock = s.OriginalSource
+        Dim locCell As TextBlock = e.OriginalSource
         Dim locSynStep As SynStep = locCell.DataContext
 
         Dim locContextMenu As ContextMenu = locCell.ContextMenu
@@ -39,7 +39,7 @@ Class RunsPerStepDialog
         locItem.Tag = locSynStep
         AddHandler locItem.PreviewMouseUp, AddressOf ContextMenu_PreviewMouseUp
         locContextMenu.Items.Add(locItem)
-        locContextmenu.Items.Add(New Separator)
+        locContextMenu.Items.Add(New Separator)
 
         Dim locOp As Operation
         ' Operations are numbered from 1, matching the "n: name" label from
@@ -57,19 +57,19 @@ Class RunsPerStepDialog
 
         locContextMenu.IsOpen = True
         locContextMenu = Nothing
-        s.Handled = True
+        e.Handled = True
     End Sub
 
-    Private Sub ContextMenu_PreviewMouseUp(ByVal o As Object, ByVal s As Windows.RoutedEventArgs)
-        If TypeOf o.tag Is SynStep Then
-            Dim locSynStep As SynStep = o.tag
+    Private Sub ContextMenu_PreviewMouseUp(ByVal sender As Object, ByVal e As Windows.RoutedEventArgs)
+        If TypeOf sender.Tag Is SynStep Then
+            Dim locSynStep As SynStep = sender.Tag
             If Not IsNothing(locSynStep.VolumeLimitingOp) Then
                 ' The limit is reset before unlinking so the old operation keeps no stale limit.
                 locSynStep.VolumeLimitingOp.UpperVolumeLimit = 0
                 locSynStep.VolumeLimitingOp = Nothing
             End If
         Else
-            Dim locOp As Operation = o.tag
+            Dim locOp As Operation = sender.Tag
             locOp.ParentStep.VolumeLimitingOp = locOp
             Dim locRow As Integer = 0
             ' Finds the step's row in the grid, whose rows leave out the last step. Column 2 is

@@ -4,7 +4,7 @@ Namespace Converters.Waste.Selection
 Friend Class WasteSelectionConverter
     Implements IValueConverter
 
-    Public Function Convert(ByVal o As Object, ByVal s As Type, ByVal [as] As Object, ByVal by As Globalization.CultureInfo) As Object Implements IValueConverter.Convert
+    Public Function Convert(ByVal o As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As Globalization.CultureInfo) As Object Implements IValueConverter.Convert
         If TypeOf o Is BririVel.ChemProject.SynthesisElements.Material Then
             Dim material As BririVel.ChemProject.SynthesisElements.Material = CType(o, BririVel.ChemProject.SynthesisElements.Material)
             ' False only when WasteCategory is positive and the parent differs from the shared
@@ -19,7 +19,7 @@ Friend Class WasteSelectionConverter
         End If
     End Function
 
-    Public Function ConvertBack(ByVal o As Object, ByVal s As Type, ByVal [as] As Object, ByVal by As Globalization.CultureInfo) As Object Implements IValueConverter.ConvertBack
+    Public Function ConvertBack(ByVal o As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As Globalization.CultureInfo) As Object Implements IValueConverter.ConvertBack
         Throw New NotImplementedException()
     End Function
 End Class
