@@ -50,7 +50,7 @@ Class GlobalErrorDialog
         End With
     End Sub
 
-    Private Sub qdlg_Ok(sender As Object, e As RoutedEventArgs)
+    Private Sub Ok_Click(sender As Object, e As RoutedEventArgs)
         Me.Close()
     End Sub
 

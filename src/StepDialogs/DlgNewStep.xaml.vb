@@ -13,7 +13,7 @@ Partial Friend Class NewStepDialog
 
 #Region "Class/module wide declarations"
     'Reaction XML derived from the neighbouring step, offered as the starting sketch until a sketch has been accepted
-    Private PrevReactMW As String
+    Private PrevReactionXml As String
 
 
     ''' <summary>
@@ -86,7 +86,7 @@ Partial Friend Class NewStepDialog
                     If Me.GetCurrentStep() Is iSteps.First() AndAlso iSteps.Count > 1 Then
                         'Set to previous product
                         Dim rxnInfo As SketchResults = BririVel.BririVelDraw.DrawingEditor.GetSketchInfo(iSteps(1).RxnSketchXML)
-                        If Not IsNothing(rxnInfo) Then Me.PrevReactMW = rxnInfo.CreatePreviousStepRxnXML()
+                        If Not IsNothing(rxnInfo) Then Me.PrevReactionXml = rxnInfo.CreatePreviousStepRxnXML()
                     Else
                         'Set to next reactant
                         Dim iIndex As Integer = iSteps.IndexOf(Me.GetCurrentStep())
@@ -94,7 +94,7 @@ Partial Friend Class NewStepDialog
                         ' both would make iIndex - 1 out of range.
                         If iIndex > 0 Then
                             Dim rxnInfo As SketchResults = BririVel.BririVelDraw.DrawingEditor.GetSketchInfo(iSteps(iIndex - 1).RxnSketchXML)
-                            If Not IsNothing(rxnInfo) Then Me.PrevReactMW = rxnInfo.CreateNextStepRxnXML()
+                            If Not IsNothing(rxnInfo) Then Me.PrevReactionXml = rxnInfo.CreateNextStepRxnXML()
                         End If
                     End If
                     iSteps = Nothing
@@ -107,9 +107,9 @@ Partial Friend Class NewStepDialog
                 If Not IsNothing(rxnInfo) Then
                     If Me.IsFirstStep() Then
                         'Adding after
-                        Me.PrevReactMW = rxnInfo.CreatePreviousStepRxnXML()
+                        Me.PrevReactionXml = rxnInfo.CreatePreviousStepRxnXML()
                     Else
-                        Me.PrevReactMW = rxnInfo.CreateNextStepRxnXML()
+                        Me.PrevReactionXml = rxnInfo.CreateNextStepRxnXML()
                     End If
                 Else
                     Me.txtReactName.Focus()
@@ -259,12 +259,12 @@ Partial Friend Class NewStepDialog
 #Region "Gets something from the backend to set value on lab layer"
     Private Function getReactComponent(ByVal rxnInfo As String) As Boolean
         'Convert selected step to dialog
-        Dim xxDlg As New BririVel.BririVelDraw.DrawingEditor("XXXXX-XXXXX-XXXXX-XXXXX-XXXXX", "")
-        If Not IsNothing(Me.GetDialogProperties()) Then xxDlg.DialogProperties = Me.GetDialogProperties()
+        Dim iEditorDlg As New BririVel.BririVelDraw.DrawingEditor("XXXXX-XXXXX-XXXXX-XXXXX-XXXXX", "")
+        If Not IsNothing(Me.GetDialogProperties()) Then iEditorDlg.DialogProperties = Me.GetDialogProperties()
 
-        Me.SetSketchResults(xxDlg.DisplayDialog(rxnInfo, Nothing))
+        Me.SetSketchResults(iEditorDlg.DisplayDialog(rxnInfo, Nothing))
 
-        Me.SetDialogProperties(xxDlg.DialogProperties)
+        Me.SetDialogProperties(iEditorDlg.DialogProperties)
 
         'Reaction structure needs to be checked is valid with respect to the structure of previous/following reaction step
         If Not IsNothing(Me.GetSketchResults()) Then
@@ -296,7 +296,7 @@ Partial Friend Class NewStepDialog
             End If
 
             ' The sketch is stored only after it passes the check. A rejected or Nothing result
-            ' returns False and leaves PrevReactMW in place for the next attempt.
+            ' returns False and leaves PrevReactionXml in place for the next attempt.
             Me.SetReactionXml(Me.GetSketchResults().NativeReactionXML)
 
             'Set MW/Name parameters
@@ -318,12 +318,12 @@ Partial Friend Class NewStepDialog
     ''' A click on the sketch area opens the editor seeded with the neighbour-derived reaction until
     ''' a sketch has been accepted, and with the current sketch after that.
     ''' </summary>
-    Private Sub btnImport_Clicked() Handles rxnBorder.PreviewMouseDown
+    Private Sub rxnBorder_PreviewMouseDown() Handles rxnBorder.PreviewMouseDown
 
         Dim iImportXML As String
 
-        If Me.PrevReactMW <> "" Then
-            iImportXML = Me.PrevReactMW
+        If Me.PrevReactionXml <> "" Then
+            iImportXML = Me.PrevReactionXml
         Else
             iImportXML = Me.GetReactionXml()
         End If
@@ -331,7 +331,7 @@ Partial Friend Class NewStepDialog
         If Me.getReactComponent(iImportXML) Then
             ' Once a sketch is accepted, later clicks open the stored sketch instead of seeding
             ' again from the neighbour.
-            Me.PrevReactMW = ""
+            Me.PrevReactionXml = ""
         End If
 
         Me.CheckEnableButtonOK()

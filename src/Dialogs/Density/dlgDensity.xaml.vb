@@ -12,9 +12,9 @@ Namespace Dialogs.Density
         ''' The window handle exists only after the source is created, so the style change waits for
         ''' Loaded.
         ''' </summary>
-        Private Sub dlgBR_Loaded() Handles Me.Loaded
+        Private Sub DensityDialog_Loaded() Handles Me.Loaded
             'Remove minimize/maximize buttons
-            Dim hwnd As IntPtr = New WindowInteropHelper(CType(Me, Window)).Handle
+            Dim hwnd As IntPtr = New WindowInteropHelper(Me).Handle
             ' Clears WS_SYSMENU (&H80000) from the GWL_STYLE (-16) style, which removes the system
             ' menu and the title-bar buttons.
             SetWindowLong(hwnd, -16, GetWindowLong(hwnd, -16) And Not &H80000)
@@ -46,7 +46,7 @@ Namespace Dialogs.Density
         End Sub
 #End Region
 
-#Region "Scale Factor"
+#Region "Density"
         ''' <summary>
         ''' Entered material density
         ''' </summary>

@@ -12,7 +12,7 @@ Partial Friend Class WasteGroupDialog
 
     Private Sub dlgWasteGroup_Loaded() Handles Me.Loaded
         'Remove minimize/maximize buttons
-        Dim hwnd As IntPtr = New WindowInteropHelper(CType(Me, Window)).Handle
+        Dim hwnd As IntPtr = New WindowInteropHelper(Me).Handle
         SetWindowLong(hwnd, -16, GetWindowLong(hwnd, -16) And Not &H80000)
 
         'Save original waste group status of each material
@@ -72,8 +72,8 @@ Partial Friend Class WasteGroupDialog
     ''' <summary>
     ''' Shared by all instances. SetPrimaryMaterial overwrites it each time.
     ''' </summary>
-    Private Shared _staticWasteMaterial As Material
-    Private _initialType As Integer
+    Private Shared _sharedMaterial As Material
+    Private _selectedWasteCategory As Integer
 
     Public Function GetPrimaryMaterial() As Material
         Return _primaryWaste
@@ -85,19 +85,19 @@ Partial Friend Class WasteGroupDialog
     End Sub
 
     Friend Shared Function GetSharedMaterial() As Material
-        Return _staticWasteMaterial
+        Return _sharedMaterial
     End Function
 
     Friend Shared Sub SetSharedMaterial(value As Material)
-        _staticWasteMaterial = value
+        _sharedMaterial = value
     End Sub
 
     Public Function GetSelectedWasteCategory() As Integer
-        Return _initialType
+        Return _selectedWasteCategory
     End Function
 
     Public Sub SetSelectedWasteCategory(value As Integer)
-        _initialType = value
+        _selectedWasteCategory = value
     End Sub
 
     Private Sub MatSelGrid_Checked()
@@ -175,7 +175,7 @@ Partial Friend Class WasteGroupDialog
         Return CType(Me.DataContext, Operation).Materials.AsObservableCollection.Where(Function(o) o.WasteParentID = Me.GetPrimaryMaterial().ID OrElse o Is Me.GetPrimaryMaterial())
     End Function
 
-    Private Sub BtnOok_click(sender As Object, e As RoutedEventArgs) Handles btnOk.Click
+    Private Sub BtnOk_click(sender As Object, e As RoutedEventArgs) Handles btnOk.Click
         'Close the dialog
         Me.Close()
     End Sub
