@@ -164,9 +164,9 @@ Class MainWindow
     ''' </summary>
     Private Sub MainWindow_ContentRendered() Handles Me.ContentRendered
         'load potential pricelist location
-        Dim prcManager As PriceList = Nothing
-        Dim p1Manager As PriceList = Nothing
-        Dim p2Manager As PriceList = Nothing
+        Dim primaryList As PriceList = Nothing
+        Dim secondaryList As PriceList = Nothing
+        Dim draftList As PriceList = Nothing
         With pnlComparison
             .CompareSynthPathColl = My.Settings.ComparePaths
             .ComparisonProperties = My.Settings.CompareTypes
@@ -193,21 +193,21 @@ Class MainWindow
         stpPanel.CbDrawProperties = mCbDrawProperties
 
         'use sample data folder for initial data
-        Dim x As String = GetSampleDataFolder()
+        Dim sampleFolder As String = GetSampleDataFolder()
         With My.Settings
             ' Stored paths that no longer exist are replaced by sample-folder defaults and saved.
             ' These defaults may point to the Desktop when the sample folder is missing.
             If Not IO.File.Exists(.PrimaryPricePath) Then
-                .PrimaryPricePath = x & "\Demo_Prices.prc"
+                .PrimaryPricePath = sampleFolder & "\Demo_Prices.prc"
             End If
             If Not IO.Directory.Exists(.LastComparePath) Then
-                .LastComparePath = x & "\Comparison Samples"
+                .LastComparePath = sampleFolder & "\Comparison Samples"
             End If
             If Not IO.Directory.Exists(.LastOpenPath) Then
-                .LastOpenPath = x & "\DemoSample.synt"
+                .LastOpenPath = sampleFolder & "\DemoSample.synt"
             End If
             If Not IO.Directory.Exists(.LastSavePath) Then
-                .LastSavePath = x & "\DemoSample.synt"
+                .LastSavePath = sampleFolder & "\DemoSample.synt"
             End If
             .Save()
         End With
@@ -224,52 +224,52 @@ Class MainWindow
         ' ends up non-Nothing, and Closing depends on that when it reads FilePath.
         If pricelistFile <> "" Then
             If My.Computer.FileSystem.FileExists(pricelistFile) Then
-                prcManager = pnlPrices.OpenPriceData(pricelistFile, PriceList.PriceDBRole.Primary)
+                primaryList = pnlPrices.OpenPriceData(pricelistFile, PriceList.PriceDBRole.Primary)
             End If
-            If IsNothing(prcManager) Then
+            If IsNothing(primaryList) Then
                 MsgBox("The previous main pricelist could not " & vbNewLine &
                        "be opened at its former location!", MsgBoxStyle.Exclamation, " ChemProject")
-                prcManager = New PriceList()
+                primaryList = New PriceList()
             End If
         Else
-            prcManager = New PriceList()
+            primaryList = New PriceList()
         End If
 
         '2. Secondary
         pricelistFile = My.Settings.SecondaryPricePath
         If pricelistFile <> "" Then
             If My.Computer.FileSystem.FileExists(pricelistFile) Then
-                p1Manager = pnlPrices.OpenPriceData(pricelistFile, PriceList.PriceDBRole.Secondary)
+                secondaryList = pnlPrices.OpenPriceData(pricelistFile, PriceList.PriceDBRole.Secondary)
             End If
-            If IsNothing(p1Manager) Then
-                p1Manager = New PriceList
+            If IsNothing(secondaryList) Then
+                secondaryList = New PriceList
                 MsgBox("The previous ADDITIONAL pricelist could " & vbNewLine &
                        "not be opened at its former location!", MsgBoxStyle.Information, " ChemProject")
             End If
         Else
-            p1Manager = New PriceList
+            secondaryList = New PriceList
         End If
 
         '3. Draft
         pricelistFile = My.Settings.TempPricePath
         If pricelistFile <> "" Then
             If My.Computer.FileSystem.FileExists(pricelistFile) Then
-                p2Manager = pnlPrices.OpenPriceData(pricelistFile, PriceList.PriceDBRole.Draft)
+                draftList = pnlPrices.OpenPriceData(pricelistFile, PriceList.PriceDBRole.Draft)
             End If
-            If IsNothing(p2Manager) Then
-                p2Manager = New PriceList
+            If IsNothing(draftList) Then
+                draftList = New PriceList
                 MsgBox("The previous TEMPORARY pricelist could " & vbNewLine &
                        "not be opened at its former location!", MsgBoxStyle.Information, " ChemProject")
             End If
         Else
-            p2Manager = New PriceList
+            draftList = New PriceList
         End If
 
         'set Price Management Instance
         With mPrcManager
-            .PrimaryPrices = prcManager
-            .SecondaryPrices = p1Manager
-            .DraftPrices = p2Manager
+            .PrimaryPrices = primaryList
+            .SecondaryPrices = secondaryList
+            .DraftPrices = draftList
             ' gSyn is normally still Nothing at this point. Each later load or new synthesis
             ' assigns CurrentProject again.
             .CurrentProject = gSyn
@@ -285,10 +285,10 @@ Class MainWindow
         If Not LicenseManager.GetActivationState() Then
             ' The modal notice blocks until closed, so a file passed on the command line opens
             ' only after the user has seen it.
-            Dim vw As New DemoNoticeDialog() With {
+            Dim demoNoticeView As New DemoNoticeDialog() With {
                 .Owner = Me
             }
-            vw.ShowDialog()
+            demoNoticeView.ShowDialog()
             lblDemo.Visibility = Windows.Visibility.Visible
         Else
             lblDemo.Visibility = Windows.Visibility.Collapsed
@@ -352,10 +352,10 @@ Class MainWindow
     Private Sub UpdateFocusedBindingSource()
         ' Only a focused TextBox with a TwoWay Text binding is pushed to its source. Any other
         ' focused element is left alone.
-        Dim updateContol As Control = Keyboard.FocusedElement
-        If Not IsNothing(updateContol) AndAlso TypeOf updateContol Is TextBox Then
+        Dim updateControl As Control = Keyboard.FocusedElement
+        If Not IsNothing(updateControl) AndAlso TypeOf updateControl Is TextBox Then
             Dim updateBinding As BindingExpression =
-                updateContol.GetBindingExpression(TextBox.TextProperty)
+                updateControl.GetBindingExpression(TextBox.TextProperty)
             If Not IsNothing(updateBinding) Then
                 If updateBinding.ParentBinding.Mode = BindingMode.TwoWay Then
                     updateBinding.UpdateSource()
@@ -806,19 +806,18 @@ Class MainWindow
                     Return True
                 End If
 
-                Dim BrPath As String = SaveSynDial.FileName
-                Dim CurrFilePath As String = gSyn.FilePath
+                Dim savePath As String = SaveSynDial.FileName
 
-                If gSyn.Save(BrPath) = True Then
+                If gSyn.Save(savePath) = True Then
 
-                    mRecentFilesMgr.AddFile(BrPath)         'add to recent files list
+                    mRecentFilesMgr.AddFile(savePath)       'add to recent files list
 
                     Title = gSyn.Name  'update title
 
-                    My.Settings.LastSavePath = BrPath
+                    My.Settings.LastSavePath = savePath
                     PopulateRecentFiles()                   'add to recent files list
 
-                    Title = "ChemProject  -  " & IO.Path.GetFileName(BrPath)  'update title
+                    Title = "ChemProject  -  " & IO.Path.GetFileName(savePath)  'update title
                 End If
 
             End If
@@ -849,8 +848,8 @@ Class MainWindow
 
     Public Shared Function GetSampleDataFolder() As String
         ' This is the per-user roaming application data folder.
-        Dim Commonapplicationdatafolder As String = System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
-        Dim sampleFolderPath As String = Commonapplicationdatafolder & "\BririVel\ChemProject\SampleData"
+        Dim appDataFolder As String = System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
+        Dim sampleFolderPath As String = appDataFolder & "\BririVel\ChemProject\SampleData"
         If IO.Directory.Exists(sampleFolderPath) = True Then
             Return sampleFolderPath
         Else
@@ -1146,7 +1145,7 @@ Class MainWindow
     ''' </summary>
     Private Function LoadInitialSynthesis(ImportFile As String,
                                            AddMode As ExperimentImport.AdditionType,
-                                           Optional CompoundName As String = "") As Boolean
+                                           Optional BranchName As String = "") As Boolean
         'default instance of created step
         Dim MainStp As SynStep = Nothing
 
@@ -1182,7 +1181,7 @@ Class MainWindow
         If addDial.ShowDialog = True Then
             If isMain = True Then
                 MainStp = ExperimentImport.ImportFirstStep(gSyn,
-                        addDial.GetOperations(), AddMode, CompoundName,
+                        addDial.GetOperations(), AddMode, BranchName,
                         False, mPrcManager)
             Else
                 MainStp = ExperimentImport.ImportNextStep(gSyn,
@@ -1404,7 +1403,7 @@ Class MainWindow
     ''' Selecting the operation and switching to the source tab moves the user from a chart to that
     ''' operation's material list.
     ''' </summary>
-    Private Sub SelectMaterialListFromTree(sender As Object, reqOperation As Operation, reqMaterial As Material) Handles chartPanel.RequestDrillToOperation
+    Private Sub DrillToOperation(sender As Object, reqOperation As Operation, reqMaterial As Material) Handles chartPanel.RequestDrillToOperation
         'display material list of the requested operation
         reqOperation.IsSelected = True
         sourceTab.IsSelected = True
@@ -1427,7 +1426,7 @@ Class MainWindow
     ''' </summary>
     ''' <param name="reqStep">Step to add the new operation to</param>
     ''' <param name="InsertToIndex">Position to insert the operation at, negative to append</param>
-    Private Sub CopyOperationtoStep(sender As Object, reqStep As SynStep, InsertToIndex As Integer) Handles stpPanel.RequestAddOperation,
+    Private Sub AddOperationToStep(sender As Object, reqStep As SynStep, InsertToIndex As Integer) Handles stpPanel.RequestAddOperation,
                                                                                                            synthTree.RequestAddOperation
         Dim newOpView As New NewOperationDialog
 
@@ -1487,7 +1486,7 @@ Class MainWindow
 
     End Sub
 
-    Private Sub ReassignStep(sender As Object, reqStep As SynStep) Handles synthTree.OperationDeleted,
+    Private Sub RefreshOperationSequence(sender As Object, reqStep As SynStep) Handles synthTree.OperationDeleted,
                                                                           matPanel.OperationDeleted
         stpPanel.UpdateOperationSequence()
     End Sub
@@ -1530,7 +1529,7 @@ Class MainWindow
         mtl.Density = CSng(densView.Value)
     End Sub
 
-    Private Sub RequestPriceRecieve(sender As Object, mtl As Material) Handles matPanel.RequestAddToPriceList
+    Private Sub RequestPriceReceive(sender As Object, mtl As Material) Handles matPanel.RequestAddToPriceList
         ' A density is asked for only when the stored one is 0 or negative, before the material is
         ' added to the price list.
         If mtl.Density <= 0 Then
@@ -1546,13 +1545,13 @@ Class MainWindow
         mPrcManager.AddMaterialToPriceList(mtl)
     End Sub
 
-    Private Sub RequestDensityRecieve(sender As Object, material As String, ByRef density As Single) Handles matPanel.RequestDensity
-        Dim dlgDensity As New DensityDialog
-        dlgDensity.SetMaterialName(material)
-        dlgDensity.Owner = Me
-        dlgDensity.ShowDialog()
+    Private Sub RequestDensityReceive(sender As Object, material As String, ByRef density As Single) Handles matPanel.RequestDensity
+        Dim densView As New DensityDialog
+        densView.SetMaterialName(material)
+        densView.Owner = Me
+        densView.ShowDialog()
         ' The result goes back to the panel through the ByRef parameter.
-        density = dlgDensity.Value
+        density = densView.Value
     End Sub
 
     Private Sub EquivOnlyStepCreated(isCreated As Boolean) Handles gSyn.EquivOnlyStepCreated
@@ -1570,8 +1569,8 @@ Class MainWindow
     End Sub
 
     Private Sub ManualUpdateChecked() Handles mnuCheckUpdates.Click
-        Dim checkVersionView As New UpdateChecker
-        checkVersionView.ShowUpdateStatus(checkVersionView.GetLatestVersion(), True)
+        Dim updateCheck As New UpdateChecker
+        updateCheck.ShowUpdateStatus(updateCheck.GetLatestVersion(), True)
 
     End Sub
 
@@ -1718,7 +1717,7 @@ Class MainWindow
 
 #Region " Material Requests "
 
-    Private Sub AddChemicalData(sender As Object, material As Material) Handles matPanel.RequestLocateMaterial
+    Private Sub LocateMaterialInCharts(sender As Object, material As Material) Handles matPanel.RequestLocateMaterial
         ' Marks the material in the charts, then switches to the analysis tab, where the charts
         ' are refreshed.
         chartPanel.LocateMaterial(material.Name, material.Source)
@@ -1728,13 +1727,13 @@ Class MainWindow
     End Sub
 
     Private Sub RequestMaterialDisposal(sender As Object,
-                                        mtl As Material, reqOpId As Integer) Handles matPanel.RequestShowDisposalDlg
+                                        mtl As Material, reqWasteCategory As Integer) Handles matPanel.RequestShowDisposalDlg
         Dim wasteView As New WasteGroupDialog With {
             .Owner = Me
         }
         wasteView.SetPrimaryMaterial(mtl)
-        ' reqOpId preselects the waste category shown in the dialog.
-        wasteView.SetSelectedWasteCategory(reqOpId)
+        ' reqWasteCategory preselects the waste category shown in the dialog.
+        wasteView.SetSelectedWasteCategory(reqWasteCategory)
         wasteView.ShowDialog()
 
     End Sub

@@ -124,24 +124,24 @@ Public NotInheritable Class ExperimentImport
     End Sub
 
     ''' <summary>
-    ''' Adds the operations as a new synthesis (syn is replaced), a new branch named compoundName, or a
-    ''' step inserted before the first step of the branch named compoundName. Unpriced materials take
+    ''' Adds the operations as a new synthesis (syn is replaced), a new branch named branchName, or a
+    ''' step inserted before the first step of the branch named branchName. Unpriced materials take
     ''' the first list price unless skipPriceLookup. Returns the new step, or Nothing.
     ''' </summary>
     Public Shared Function ImportFirstStep(ByRef syn As Synthesis, ops As ObservableCollection(Of UnitOpInfo), mode As AdditionType,
-                                           compoundName As String, skipPriceLookup As Boolean, prices As PriceInterface) As SynStep
+                                           branchName As String, skipPriceLookup As Boolean, prices As PriceInterface) As SynStep
         Dim r = FindReactant(ops)
         Dim p = ops.SelectMany(Function(o) o.Materials).FirstOrDefault(Function(m) m.Role = "product")
         Dim stepName = If(p Is Nothing, "Imported step", p.Name)
         Dim stp As SynStep = Nothing
         Select Case mode
             Case AdditionType.NewSynthesis
-                syn = New Synthesis(compoundName, stepName, r.Name, r.Molweight, If(p?.Name, ""), If(p?.Molweight, 0), 100, 1)
+                syn = New Synthesis(branchName, stepName, r.Name, r.Molweight, If(p?.Name, ""), If(p?.Molweight, 0), 100, 1)
                 stp = syn.Branches(1).Steps(1)
             Case AdditionType.NewBranch
-                stp = syn.Branches.Add(compoundName, stepName, r.Name, r.Molweight, If(p?.Name, ""), If(p?.Molweight, 0), 100, 1).Steps(1)
+                stp = syn.Branches.Add(branchName, stepName, r.Name, r.Molweight, If(p?.Name, ""), If(p?.Molweight, 0), 100, 1).Steps(1)
             Case AdditionType.InsertStep
-                Dim br = syn.Branches.AsObservableCollection.FirstOrDefault(Function(b) b.Name = compoundName)
+                Dim br = syn.Branches.AsObservableCollection.FirstOrDefault(Function(b) b.Name = branchName)
                 If br Is Nothing Then Return Nothing
                 stp = br.Steps(1).InsertNewBefore(stepName, r.Name, r.Molweight, 100)
         End Select
